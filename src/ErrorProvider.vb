@@ -82,7 +82,8 @@ Public Class ErrorProvider
 
     Private Sub ErrorProvider_DataContextChanged(ByVal sender As Object, ByVal e As System.Windows.DependencyPropertyChangedEventArgs) Handles Me.DataContextChanged
         If TypeOf (e.OldValue) Is INotifyPropertyChanged Then
-            Throw New Exception("Check whether to use Old or NewValue here")
+            ' The old DataContext's changes no longer recheck this form.
+            RemoveHandler CType(e.OldValue, INotifyPropertyChanged).PropertyChanged, AddressOf DataContext_PropertyChanged
         End If
         If TypeOf (e.NewValue) Is INotifyPropertyChanged Then
             ' After this, a change to one property rechecks only the fields bound to that path.
@@ -137,7 +138,7 @@ Public Class ErrorProvider
         Get
             ' Loads the shared dictionary from its pack URI on first access only.
             If dict Is Nothing Then
-                Dim resourceUri As New System.Uri("pack://application:,,,/ErrorProvider;component/Resource.xaml")
+                Dim resourceUri As New System.Uri("pack://application:,,,/Alrilio.Wpf;component/Resource.xaml")
                 dict = New ResourceDictionary()
                 dict.Source = resourceUri
             End If
