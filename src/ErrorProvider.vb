@@ -77,7 +77,19 @@ Public Class ErrorProvider
     End Sub
 
     Private Sub ErrorProvider_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
+        If TypeOf (Me.DataContext) Is INotifyPropertyChanged Then
+            ' Listens again after Unloaded; removing first keeps a single handler.
+            RemoveHandler CType(Me.DataContext, INotifyPropertyChanged).PropertyChanged, AddressOf DataContext_PropertyChanged
+            AddHandler CType(Me.DataContext, INotifyPropertyChanged).PropertyChanged, AddressOf DataContext_PropertyChanged
+        End If
         validate(String.Empty)
+    End Sub
+
+    Private Sub ErrorProvider_Unloaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Unloaded
+        ' A DataContext that outlives the view no longer holds or rechecks it.
+        If TypeOf (Me.DataContext) Is INotifyPropertyChanged Then
+            RemoveHandler CType(Me.DataContext, INotifyPropertyChanged).PropertyChanged, AddressOf DataContext_PropertyChanged
+        End If
     End Sub
 
     Private Sub ErrorProvider_DataContextChanged(ByVal sender As Object, ByVal e As System.Windows.DependencyPropertyChangedEventArgs) Handles Me.DataContextChanged
@@ -105,9 +117,9 @@ Public Class ErrorProvider
         ' starts as True.
         Dim result() As Object = New Object() {True}
         _firstInvalidElement = Nothing
-        If TypeOf (Me.DataContext) Is System.ComponentModel.IDataErrorInfo Then
+        If TypeOf (Me.DataContext) Is System.ComponentModel.IDataErrorInfo AndAlso MyBase.Parent IsNot Nothing Then
             ' The walk starts at the parent, not here, so all content under the parent is covered,
-            ' including this provider.
+            ' including this provider. Without a parent yet there is nothing to check.
             findBindingsRecursively(MyBase.Parent, boundPropertyName, AddressOf displayBindingError, result)
         End If
         Return result(0)
@@ -234,7 +246,8 @@ Public Class ErrorProvider
         If dependencyObject Is Nothing Then Throw New ArgumentNullException("dependencyObject")
         ' Checking first gives an exception that lists the valid names. The validate callback's
         ' False would only make SetValue throw a generic ArgumentException.
-        validateRuleSource(value)
+        ' Nothing resets the element to DefaultRuleSource.
+        If value IsNot Nothing Then validateRuleSource(value)
         dependencyObject.SetValue(RuleSourceProperty, value)
     End Sub
 
@@ -302,7 +315,7 @@ Public Class ErrorProvider
 #Region "Private Methods"
     Private Sub clearInternal()
         ' Nothing is passed because clearBindingError ignores the extra information.
-        findBindingsRecursively(MyBase.Parent, String.Empty, AddressOf clearBindingError, Nothing)
+        If MyBase.Parent IsNot Nothing Then findBindingsRecursively(MyBase.Parent, String.Empty, AddressOf clearBindingError, Nothing)
     End Sub
 #End Region
 
@@ -345,13 +358,14 @@ Public Class ErrorProvider
             If dp IsNot Nothing Then
                 Dim b As Binding = BindingOperations.GetBinding(element, dp)
                 ' The path match is exact and case-sensitive against Binding.Path.Path, so
-                ' "Address.City" matches only that full string. GetBinding returns only plain
-                ' Binding objects, so MultiBinding and PriorityBinding are skipped.
-                If b IsNot Nothing AndAlso (b.Path.Path = boundPropertyName OrElse boundPropertyName = String.Empty) Then
+                ' "Address.City" matches only that full string; a binding with no path is bound to the
+                ' whole DataContext and is checked only when every binding is. GetBinding returns only
+                ' plain Binding objects, so MultiBinding and PriorityBinding are skipped.
+                If b IsNot Nothing AndAlso ((b.Path IsNot Nothing AndAlso b.Path.Path = boundPropertyName) OrElse boundPropertyName = String.Empty) Then
                     If TypeOf (element) Is FrameworkElement Then
                         ' Only elements sharing the provider's DataContext are checked, so nested
                         ' areas bound to other objects are left alone.
-                        If Me.DataContext.Equals(CType(element, FrameworkElement).DataContext) Then
+                        If Object.Equals(Me.DataContext, CType(element, FrameworkElement).DataContext) Then
 
                             callbackDelegate.Invoke(CType(element, FrameworkElement), b, dp, additionalCallBackInformation)
                         End If
@@ -377,8 +391,8 @@ Public Class ErrorProvider
     End Sub
 
     ''' <summary>
-    ''' Marks the binding invalid when the rules return a non-empty message. A passing field is left
-    ''' as it is; this method never removes an earlier mark.
+    ''' Marks the binding invalid when the rules return a non-empty message, and clears an earlier
+    ''' mark when they pass.
     ''' </summary>
     Private Sub displayBindingError(ByVal element As System.Windows.FrameworkElement, ByVal foundBinding As System.Windows.Data.Binding, ByVal dp As System.Windows.DependencyProperty, ByRef additionalCallbackInformation As Object)
         Dim causesValidation As Boolean = ErrorProvider.GetCausesValidation(element)
@@ -409,9 +423,9 @@ Public Class ErrorProvider
 
                 ' Ensure there is a control template given before attempting to show an error
                 Dim template As ControlTemplate = ErrorProvider.GetErrorTemplate(element)
-                ' Falls back to DefaultErrorTemplate only when the element has no template or an
-                ' empty one.
-                If template Is Nothing OrElse template.HasContent = False Then
+                ' Falls back to DefaultErrorTemplate when the element has no template of its own
+                ' (only WPF's default one) or an empty one.
+                If template Is Nothing OrElse template.HasContent = False OrElse DependencyPropertyHelper.GetValueSource(element, System.Windows.Controls.Validation.ErrorTemplateProperty).BaseValueSource = BaseValueSource.Default Then
                     ErrorProvider.SetErrorTemplate(element, Me.DefaultErrorTemplate)
                 End If
                 ' Sets the shared result to False; this requires the Object() array passed by
@@ -430,7 +444,7 @@ Public Class ErrorProvider
                 ' validate(String) resets it.
                 If _firstInvalidElement Is Nothing Then _firstInvalidElement = element
             Else
-
+                System.Windows.Controls.Validation.ClearInvalid(element.GetBindingExpression(dp))
             End If
         Else
 
@@ -446,10 +460,12 @@ Public Class ErrorProvider
         Dim message As String = Nothing
         Dim overrideInfo As BindingOverride = ErrorProvider.GetBindingOverride(element)
         If overrideInfo Is Nothing Then
+            ' A binding with no path asks about the empty property name.
+            Dim path As String = If(foundBinding.Path Is Nothing, String.Empty, foundBinding.Path.Path)
             If TypeOf (Me.DataContext) Is Alrilio.Common.Entities.IDataErrorInfo Then
-                message = CType(Me.DataContext, Alrilio.Common.Entities.IDataErrorInfo).Item(foundBinding.Path.Path, ruleSet, ruleSource)
+                message = CType(Me.DataContext, Alrilio.Common.Entities.IDataErrorInfo).Item(path, ruleSet, ruleSource)
             Else
-                message = CType(Me.DataContext, System.ComponentModel.IDataErrorInfo).Item(foundBinding.Path.Path)
+                message = CType(Me.DataContext, System.ComponentModel.IDataErrorInfo).Item(path)
             End If
         Else
             Dim enterpriseRule As New Alrilio.Common.Entities.Net35.EnterpriseValidationRule()
