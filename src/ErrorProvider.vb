@@ -444,7 +444,7 @@ Public Class ErrorProvider
                 ' validate(String) resets it.
                 If _firstInvalidElement Is Nothing Then _firstInvalidElement = element
             Else
-                System.Windows.Controls.Validation.ClearInvalid(element.GetBindingExpression(dp))
+                clearBindingError(element, foundBinding, dp, additionalCallbackInformation)
             End If
         Else
 
