@@ -278,13 +278,12 @@ Public Class ErrorProvider
     Private Shared Sub bindingOverrideChanged(ByVal d As DependencyObject, ByVal e As DependencyPropertyChangedEventArgs)
         ' Climbs logical parents to the nearest ErrorProvider. If there is none at that moment,
         ' nothing is validated.
-        Dim parnt As System.Windows.DependencyObject = System.Windows.LogicalTreeHelper.GetParent(d)
-        While parnt IsNot Nothing AndAlso TypeOf (parnt) Is ErrorProvider = False
-            parnt = System.Windows.LogicalTreeHelper.GetParent(parnt)
+        Dim ancestor As System.Windows.DependencyObject = System.Windows.LogicalTreeHelper.GetParent(d)
+        While ancestor IsNot Nothing AndAlso TypeOf (ancestor) Is ErrorProvider = False
+            ancestor = System.Windows.LogicalTreeHelper.GetParent(ancestor)
         End While
-        If parnt IsNot Nothing Then
-            Dim provider As ErrorProvider = CType(parnt, ErrorProvider)
-            provider.validate(d)
+        If ancestor IsNot Nothing Then
+            CType(ancestor, ErrorProvider).validate(d)
         End If
     End Sub
 
