@@ -55,9 +55,9 @@ Public Class ErrorProvider
                                                                                                                 GetType(ErrorProvider), _
                                                                                                                 New PropertyMetadata(False))
     Private _firstInvalidElement As FrameworkElement
-    Private _errorTemplate As ControlTemplate = RedBorderErrorTemplate 'Just a little eye candy
-    Private _ruleSet As String = String.Empty
-    Private _ruleSource As ValidationSpecificationSource = ValidationSpecificationSource.Both
+    Private _defaultErrorTemplate As ControlTemplate = RedBorderErrorTemplate 'Just a little eye candy
+    Private _defaultRuleSet As String = String.Empty
+    Private _defaultRuleSource As ValidationSpecificationSource = ValidationSpecificationSource.Both
 
     ''' <summary>
     ''' Shared by all instances and loaded once. Whichever template property is read first decides
@@ -172,28 +172,28 @@ Public Class ErrorProvider
 
     Public Property DefaultErrorTemplate() As ControlTemplate
         Get
-            Return _errorTemplate
+            Return _defaultErrorTemplate
         End Get
         Set(ByVal value As ControlTemplate)
-            _errorTemplate = value
+            _defaultErrorTemplate = value
         End Set
     End Property
 
     Public Property DefaultRuleSet() As String
         Get
-            Return _ruleSet
+            Return _defaultRuleSet
         End Get
         Set(ByVal value As String)
-            _ruleSet = value
+            _defaultRuleSet = value
         End Set
     End Property
 
     Public Property DefaultRuleSource() As ValidationSpecificationSource
         Get
-            Return _ruleSource
+            Return _defaultRuleSource
         End Get
         Set(ByVal value As ValidationSpecificationSource)
-            _ruleSource = value
+            _defaultRuleSource = value
         End Set
     End Property
 
