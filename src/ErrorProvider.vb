@@ -256,7 +256,7 @@ Public Class ErrorProvider
     ''' </summary>
     Private Shared Function ruleSourceValidate(ByVal value As Object) As Boolean
         Try
-            If value Is Nothing = False Then
+            If value IsNot Nothing Then
                 validateRuleSource(value.ToString())
             End If
             Return True
@@ -323,8 +323,7 @@ Public Class ErrorProvider
         ' A change to IsValid never triggers validation. Any other name rechecks the bindings with
         ' that path; an empty or Nothing name rechecks all of them, since VB compares Nothing
         ' equal to String.Empty.
-        If e.PropertyName = "IsValid" Then
-        Else
+        If e.PropertyName <> "IsValid" Then
             validate(e.PropertyName)
         End If
 
@@ -445,8 +444,6 @@ Public Class ErrorProvider
             Else
                 clearBindingError(element, foundBinding, dp, additionalCallbackInformation)
             End If
-        Else
-
         End If
     End Sub
 
@@ -519,7 +516,7 @@ Public Class ErrorProvider
                     obj = element.DataContext.GetType.GetProperty(overrideInfo.path).GetValue(element.DataContext, Nothing)
             End Select
             ' A Nothing object gives no message, so it counts as valid.
-            If obj Is Nothing = False Then
+            If obj IsNot Nothing Then
                 ' Validators are built for the runtime type of obj. Both combines attribute and
                 ' configuration rules.
                 Select Case ruleSource
